@@ -245,6 +245,7 @@ Scrivi:
 
             If Not Right(file, 3) = "Kry" Then
                 Console.WriteLine("File not Krypted or not Kry ext.")
+                br.Close()
                 Return False
             End If
 
@@ -283,6 +284,7 @@ Scrivi:
             Console.WriteLine("Done.")
             br.Close()
             bw.Close()
+            fkey.Close()
         Catch e As Exception
             Console.WriteLine("Error: " & e.Message)
         End Try
