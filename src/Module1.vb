@@ -48,10 +48,11 @@ Comandi:
             'se sono dentro la catena d'immagini a rotella
             If Azione <> "" Then
                 'e usa azioni automatiche
-                If UCase(Azione) = "K" Then Manual = "Krypt " & StrEle(StartIMG)
-                If UCase(Azione) = "D" Then Manual = "DeKrypt " & StrEle(StartIMG)
+                If UCase(Azione) = "K" Or UCase(Azione) = "AK" Then Manual = "Krypt " & StrEle(StartIMG)
+                If UCase(Azione) = "D" Or UCase(Azione) = "AD" Then Manual = "DeKrypt " & StrEle(StartIMG)
                 StartIMG = StartIMG + 1
-                Azione = ""
+                'con AK/AD l'azione resta per i file seguenti
+                If Len(Azione) = 1 Or StartIMG = img Then Azione = ""
             Else
                 'altrimenti usa quelle manuali
                 Manual = Console.ReadLine
@@ -121,17 +122,19 @@ Rotella:
             Console.WriteLine(StartIMG + 1 & ") " & StrEle(StartIMG))
             Console.WriteLine("")
 
-            Console.WriteLine("Select [K] to Krypt file or [D] to Dekript. All Krypt [AK] All DeKrypt [AD].")
-            Console.Write("-->")
-            Azione = Console.ReadLine()
+            If UCase(Azione) <> "AK" And UCase(Azione) <> "AD" Then
+                Console.WriteLine("Select [K] to Krypt file or [D] to Dekript. All Krypt [AK] All DeKrypt [AD].")
+                Console.Write("-->")
+                Azione = Console.ReadLine()
+            End If
 
             Select Case UCase(Azione)
-                Case "K"
+                Case "K", "AK"
                     Console.WriteLine("Krypting...")
 
                     GoTo Comandi
 
-                Case "D"
+                Case "D", "AD"
                     Console.WriteLine("Dekrypting...")
 
                     GoTo Comandi
