@@ -13,7 +13,7 @@ Module Module1
         img = -1
 
         Dim StrEle() As String
-        StrEle = Split(line_cmd)
+        StrEle = My.Application.CommandLineArgs.ToArray()
 
         Dim StartIMG As Integer = 0
         Dim Azione As String = ""

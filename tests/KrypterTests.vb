@@ -91,15 +91,15 @@ Public Class KrypterTests
 
     <Fact>
     Public Sub CommandLineAsksEachFile()
-        IO.File.WriteAllText(InFolder("c.txt"), "first file")
+        IO.File.WriteAllText(InFolder("c file.txt"), "first file")
         IO.File.WriteAllBytes(InFolder("d.bin"), AllBytes())
-        Run("c.txt d.bin", "K", "k", "exit")
-        Assert.NotEqual("first file", IO.File.ReadAllText(InFolder("c.txt.Kry")))
+        Run("""c file.txt"" d.bin", "K", "k", "exit")
+        Assert.NotEqual("first file", IO.File.ReadAllText(InFolder("c file.txt.Kry")))
         Assert.NotEqual(AllBytes(), IO.File.ReadAllBytes(InFolder("d.bin.Kry")))
-        IO.File.Delete(InFolder("c.txt"))
+        IO.File.Delete(InFolder("c file.txt"))
         IO.File.Delete(InFolder("d.bin"))
-        Run("c.txt.Kry d.bin.Kry", "D", "d", "exit")
-        Assert.Equal("first file", IO.File.ReadAllText(InFolder("c.txt")))
+        Run("""c file.txt.Kry"" d.bin.Kry", "D", "d", "exit")
+        Assert.Equal("first file", IO.File.ReadAllText(InFolder("c file.txt")))
         Assert.Equal(AllBytes(), IO.File.ReadAllBytes(InFolder("d.bin")))
     End Sub
 
