@@ -56,6 +56,7 @@ Comandi:
             Else
                 'altrimenti usa quelle manuali
                 Manual = Console.ReadLine
+                If Manual Is Nothing Then End
             End If
 
             If Manual = "?" Then
@@ -126,6 +127,7 @@ Rotella:
                 Console.WriteLine("Select [K] to Krypt file or [D] to Dekript. All Krypt [AK] All DeKrypt [AD].")
                 Console.Write("-->")
                 Azione = Console.ReadLine()
+                If Azione Is Nothing Then End
             End If
 
             Select Case UCase(Azione)

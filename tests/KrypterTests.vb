@@ -4,6 +4,7 @@ Public Class KrypterTests
     Implements IDisposable
 
     Private ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+    Private EndOfInput As Boolean
 
     Public Sub New()
         IO.Directory.CreateDirectory(Folder)
@@ -26,7 +27,7 @@ Public Class KrypterTests
         Using p = Process.Start(info)
             Dim output = p.StandardOutput.ReadToEndAsync()
             p.StandardInput.Write(String.Join(vbLf, typed) & vbLf)
-            p.StandardInput.Flush() ' left open: a run that misses exit waits on input instead of spinning
+            If EndOfInput Then p.StandardInput.Close() Else p.StandardInput.Flush() ' left open: a run that misses exit waits on input
             Dim exited = p.WaitForExit(20000)
             If Not exited Then p.Kill()
             Assert.True(exited, "Krypternet did not end: " & output.Result)
@@ -121,5 +122,14 @@ Public Class KrypterTests
         For Each name In names
             Assert.Equal("content of " & name, IO.File.ReadAllText(InFolder(name)))
         Next
+    End Sub
+
+    <Fact>
+    Public Sub EndOfInputEndsPromptAndQuestion()
+        IO.File.WriteAllText(InFolder("h.txt"), "h")
+        EndOfInput = True
+        Assert.Contains("Path: ", Run("", "dir"))
+        Run("h.txt h.txt.Kry", "K")
+        Assert.True(IO.File.Exists(InFolder("h.txt.Kry")))
     End Sub
 End Class
