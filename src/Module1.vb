@@ -204,13 +204,13 @@ Scrivi:
 
     End Function
     Public Function Krypt(ByVal file As String) As Boolean
+        Dim br As IO.BinaryReader = Nothing
+        Dim bw As IO.BinaryWriter = Nothing
         Try
 
-            Dim br As IO.BinaryReader
             ' apro di sola lettura filesorgente
             br = New IO.BinaryReader(IO.File.Open(file, IO.FileMode.Open))
             ' apro di scrittura in nuovo file
-            Dim bw As IO.BinaryWriter
             bw = New IO.BinaryWriter(IO.File.Open(file & ".Kry", IO.FileMode.Create))
 
             FileCopy(CurDir() & "\Chiave.key", file & ".Kry" & ".Key")
@@ -237,26 +237,24 @@ Scrivi:
             Kill(CurDir() & "\Chiave.key")
         Catch e As Exception
             Console.WriteLine("Error: " & e.Message)
+            If br IsNot Nothing Then br.Close()
+            If bw IsNot Nothing Then bw.Close()
         End Try
     End Function
 
     Public Function DeKrypt(ByVal file As String) As Boolean
+        Dim br As IO.BinaryReader = Nothing
         Try
-            Dim br As IO.BinaryReader
 
             ' controllo se il file di input sia kry
 
             br = New IO.BinaryReader(IO.File.Open(file, IO.FileMode.Open))
 
-            If Not Right(file, 3) = "Kry" Then
+            If Not LCase(Right(file, 3)) = "kry" Then
                 Console.WriteLine("File not Krypted or not Kry ext.")
                 br.Close()
                 Return False
             End If
-
-            ' apro di scrittura in nuovo file
-            Dim bw As IO.BinaryWriter
-            bw = New IO.BinaryWriter(IO.File.Open(Mid(file, 1, Len(file) - 4), IO.FileMode.Create))
 
             ' apro di sola lettura il file della chiave
             Dim fkey As New IO.StreamReader(file & ".Key")
@@ -271,6 +269,9 @@ Scrivi:
                     pos = pos + 2
                 Next
             Loop
+            ' apro di scrittura in nuovo file solo dopo aver letto la chiave
+            Dim bw As IO.BinaryWriter
+            bw = New IO.BinaryWriter(IO.File.Open(Mid(file, 1, Len(file) - 4), IO.FileMode.Create))
             Console.WriteLine("DeKrypting file")
             Console.WriteLine("")
 
@@ -292,6 +293,7 @@ Scrivi:
             fkey.Close()
         Catch e As Exception
             Console.WriteLine("Error: " & e.Message)
+            If br IsNot Nothing Then br.Close()
         End Try
     End Function
 

@@ -75,6 +75,11 @@ Public Class KrypterTests
         Assert.Equal(original, IO.File.ReadAllBytes(InFolder("a.txt")))
         Assert.Contains("File not Krypted or not Kry ext.", output)
         Assert.False(IO.File.Exists(InFolder("a")))
+
+        IO.File.WriteAllText(InFolder("a.txt"), "kept")
+        IO.File.Delete(InFolder("a.txt.Kry.Key"))
+        Assert.Contains("Error", Run("", "DeKrypt a.txt.Kry", "exit"))
+        Assert.Equal("kept", IO.File.ReadAllText(InFolder("a.txt")))
     End Sub
 
     <Fact>
