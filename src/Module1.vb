@@ -7,8 +7,6 @@ Module Module1
         Dim img As Integer
 
         ' Analizza la linea di comando
-        Command()
-
         line_cmd = GetCommandLineArgs()
         img = -1
 
@@ -198,8 +196,6 @@ Scrivi:
 
 
     Function GetCommandLineArgs() As String
-        Dim command_line As String = " "
-
         GetCommandLineArgs = Command()
 
     End Function
