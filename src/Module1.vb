@@ -77,7 +77,7 @@ Comandi:
 
             If LCase(Manual) = "dir" Then
                 Console.WriteLine("")
-                Console.WriteLine("Path: " & (CurDir()))
+                Console.WriteLine("Path: " & CurDir())
                 Dim Dir As New IO.DirectoryInfo(CurDir())
                 Dim File2 As IO.FileInfo
                 Dim Lu As Integer
